@@ -38,7 +38,7 @@ Public Class SPTurnoverExp
     End Property
 
     ' This function will be called by System Package to make an export of certain data
-    Private Function ExportData(ByVal SAFObject As ISAFObject, ByVal Selection, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
+    Private Function ExportData(ByVal SAFObject As ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
         Dim myFile As TextWriter
         Dim countRows As Integer
         Dim dateBegin As Date
@@ -156,11 +156,11 @@ Public Class SPTurnoverExp
 
         While Not TurnoverObj.EOF
             If CStr(TurnoverObj.field("taxofficecode")) = "" AndAlso CStr(TurnoverObj.field("country")) = "" Then
-                aErrTxt = aErrTxt & SStr(safStrings.msg_partnerNoCoanTaxofficecode, CStr(TurnoverObj.field("code")), CStr(TurnoverObj.field("name"))) & vbCrLf
+                aErrTxt = aErrTxt & SStr(safStrings.msg_TaxOfficeCodeAndCountryMissing, CStr(TurnoverObj.field("code")), CStr(TurnoverObj.field("name"))) & vbCrLf
             ElseIf CStr(TurnoverObj.field("taxofficecode")) = "" Then
-                aErrTxt = aErrTxt & SStr(safStrings.msg_partnerNoTaxofficecode, CStr(TurnoverObj.field("code")), CStr(TurnoverObj.field("name"))) & vbCrLf
+                aErrTxt = aErrTxt & SStr(safStrings.msg_TaxOfficeCodeMissing, CStr(TurnoverObj.field("code")), CStr(TurnoverObj.field("name"))) & vbCrLf
             ElseIf CStr(TurnoverObj.field("country")) = "" Then
-                aErrTxt = aErrTxt & SStr(safStrings.msg_partnerNoCoan, CStr(TurnoverObj.field("code")), CStr(TurnoverObj.field("name"))) & vbCrLf
+                aErrTxt = aErrTxt & SStr(safStrings.msg_CountryCodeMissing, CStr(TurnoverObj.field("code")), CStr(TurnoverObj.field("name"))) & vbCrLf
             End If
             TurnoverObj.NextRec()
         End While
@@ -354,7 +354,7 @@ ERROR_EXCEPTION:
     End Function
 
     ' This function will be called by System Package to set parameters of export
-    Private Function SetOptions(ByVal SAFObject As ISAFObject, ByVal Selection) As Boolean Implements ISAFImportExportNET.SetOptions
+    Private Function SetOptions(ByVal SAFObject As ISAFObject, ByVal Selection As Object) As Boolean Implements ISAFImportExportNET.SetOptions
         Dim PluginDir As String
         PluginDir = ""
         me_SAFObject = SAFObject
@@ -364,14 +364,14 @@ ERROR_EXCEPTION:
         End If
         Select Case me_SAFObject.SAFType
         End Select
-        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.txt_files, PluginDir, PluginDir)
+        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strIFileMask, PluginDir, PluginDir)
         SetOptions = True
         me_SAFObject = Nothing
     End Function
     Private Sub Class_Initialize_Renamed()
         me_Properties = CreateParams()
         ' These defaults apply before the system package calls SetOptions.
-        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.txt_files, "", "")
+        ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strIFileMask, "", "")
         ParamsValue(me_Properties, "Mode") = "Normal"
         ParamsValue(me_Properties, "ErrResponse") = "Ask"
     End Sub
