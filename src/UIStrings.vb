@@ -137,14 +137,14 @@ Module UIStrings
         Map_Str(sid, s_Eng, s_Est, s_Rus)
 
         sid = safStrings.msg_TaxOfficeCodeMissing
-        s_Eng = "s(%s) - Tax office code is missing"
-        s_Est = "s(%s) -  puudub KMKR kood"
+        s_Eng = "%s(%s) - Tax office code is missing"
+        s_Est = "%s(%s) -  puudub KMKR kood"
         s_Rus = ""
         Map_Str(sid, s_Eng, s_Est, s_Rus)
 
         sid = safStrings.msg_CountryCodeMissing
-        s_Eng = "s(%s) - Country code is missing"
-        s_Est = "s(%s) - puudub riigi tunnus"
+        s_Eng = "%s(%s) - Country code is missing"
+        s_Est = "%s(%s) - puudub riigi tunnus"
         s_Rus = ""
         Map_Str(sid, s_Eng, s_Est, s_Rus)
 

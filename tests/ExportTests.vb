@@ -99,4 +99,28 @@ insert into sdinvoicerow values (1, 10, 10, 1, 1, 'G', 100.40), (2, 10, 10, 1, 1
         Assert.Equal("File already exists. Overwrite?", Export(#3/1/2026#, #3/31/2026#))
         Assert.Equal("kept", File.ReadAllText(FileName))
     End Sub
+    <Fact>
+    Public Sub PartnersWithoutVatCodeOrCountryAreListedInsteadOfTheFile()
+        Connect.Query("insert into grcompany values (6, 'P5', 'Gamma', null, null, 'SE'), (7, 'P6', 'Delta', null, 'SE556', ''),
+  (8, 'P7', 'Eta', null, null, null);
+insert into sdinvoice values (16, 6, 'D', '2026-03-02', null), (17, 7, 'D', '2026-03-02', null), (18, 8, 'R', '2026-03-02', null)")
+        Dim Shown As String = Nothing
+        Dim Closer As New Timer With {.Interval = 100, .Enabled = True}
+        AddHandler Closer.Tick, Sub()
+                                    For Each Dialog In Application.OpenForms.OfType(Of frmImpMessagesBase).ToList()
+                                        Shown = Dialog.Text & vbLf & Dialog.Messages
+                                        Dialog.Close()
+                                    Next
+                                End Sub
+        Assert.Equal("", Export(#3/1/2026#, #3/31/2026#))
+        Closer.Dispose()
+        Assert.False(File.Exists(FileName))
+        Dim Errors = File.ReadAllText(FileName & ".err")
+        Assert.StartsWith(vbCrLf & "****** Errors ", Errors)
+        Assert.StartsWith("Export errors" & vbLf, Shown)
+        For Each Line In {"P5(Gamma) - Tax office code is missing", "P6(Delta) - Country code is missing", "P7(Eta) - Tax office code and country code are missing"}
+            Assert.Contains(Line & vbCrLf, Errors)
+            Assert.Contains(Line & vbCrLf, Shown)
+        Next
+    End Sub
 End Class
