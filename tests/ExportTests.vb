@@ -99,6 +99,7 @@ insert into sdinvoicerow values (1, 10, 10, 1, 1, 'G', 100.40), (2, 10, 10, 1, 1
         Assert.Equal("File already exists. Overwrite?", Export(#3/1/2026#, #3/31/2026#))
         Assert.Equal("kept", File.ReadAllText(FileName))
     End Sub
+
     <Fact>
     Public Sub PartnersWithoutVatCodeOrCountryAreListedInsteadOfTheFile()
         Connect.Query("insert into grcompany values (6, 'P5', 'Gamma', null, null, 'SE'), (7, 'P6', 'Delta', null, 'SE556', ''),
