@@ -68,6 +68,7 @@ Public Class SPTurnoverExp
         aTxt = ""
         aErrTxt = ""
         addCriteria = ""
+        excTxt = SStr(safStrings.msg_ExError)
         myFile = Nothing
         On Error GoTo ERROR_EXCEPTION
         countRows = 1
@@ -272,8 +273,8 @@ Public Class SPTurnoverExp
 
                 ' Progress Info
                 On Error Resume Next
-                ' From here to the end of the method, a runtime error goes on with the next
-                ' statement instead of jumping to ERROR_EXCEPTION.
+                ' Until the loop ends, later rows included, a runtime error goes on with the
+                ' next statement instead of jumping to ERROR_EXCEPTION.
                 Progress = Progress + 1
                 If Not mCallback.Notify(123, 3, SStr(safStrings.msg_Export) & Vb6Format((percPart * (Progress - 1)), "###") & " %", Nothing) Then
                     GoTo WORK_EXCEPTION
@@ -281,6 +282,7 @@ Public Class SPTurnoverExp
                 .NextRec()
             End While
         End With
+        On Error GoTo ERROR_EXCEPTION
 
         aTxt = aTxt & "</aruandeRead>" & vbCrLf & "</v1:VD_deklaratsioon>"
 
@@ -325,6 +327,10 @@ WORK_EXCEPTION:
 
         excTxt = ""
 ERROR_EXCEPTION:
+        ' An error that jumped here adds its description now: the On Error lines below clear it.
+        ' On Error GoTo -1 ends the handling of that error, so On Error Resume Next holds here too.
+        If excTxt <> "" Then excTxt = excTxt & vbCrLf & Err.Description
+        On Error GoTo -1
         On Error Resume Next
         If ExportOk Then
             myFile.Close()
@@ -332,11 +338,11 @@ ERROR_EXCEPTION:
         End If
         If excTxt <> "" Then
             myFile = New StreamWriter(FileName & ".err", True)
-            myFile.Write(vbCrLf & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & excTxt & vbCrLf & Err.Description)
+            myFile.Write(vbCrLf & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & excTxt)
             myFile.Close()
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, 1, " ", Nothing)
-                mCallback.MsgBox(124, excTxt & vbCrLf & Err.Description, vbOKOnly Or vbExclamation, "", "", 0)
+                mCallback.MsgBox(124, excTxt, vbOKOnly Or vbExclamation, "", "", 0)
             End If
         End If
         Err.Clear()

@@ -101,6 +101,18 @@ insert into sdinvoicerow values (1, 10, 10, 1, 1, 'G', 100.40), (2, 10, 10, 1, 1
     End Sub
 
     <Fact>
+    Public Sub ExportErrorsAreShownAndLogged()
+        Connect.Query("delete from safoption")
+        Dim Shown = Export(#3/1/2026#, #3/31/2026#)
+        Assert.Equal("Export error - aborted. File can be already opened." & vbCrLf & "Conversion from string """" to type 'Integer' is not valid.", Shown)
+        Assert.EndsWith(" ******" & vbCrLf & Shown, File.ReadAllText(FileName & ".err"))
+        Assert.False(File.Exists(FileName))
+        Connect.Query("insert into safoption values (1, 'Owner', 'GRCompany', '1')")
+        Directory.Delete(Folder, True)
+        Assert.StartsWith("Export error - aborted. File can be already opened." & vbCrLf & "Could not find", Export(#3/1/2026#, #3/31/2026#))
+    End Sub
+
+    <Fact>
     Public Sub PartnersWithoutVatCodeOrCountryAreListedInsteadOfTheFile()
         Connect.Query("insert into grcompany values (6, 'P5', 'Gamma', null, null, 'SE'), (7, 'P6', 'Delta', null, 'SE556', ''),
   (8, 'P7', 'Eta', null, null, null);
