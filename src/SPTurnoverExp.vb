@@ -42,12 +42,12 @@ Public Class SPTurnoverExp
         Dim myFile As TextWriter
         Dim countRows As Integer
         Dim dateBegin As Date
-        Dim dateEnd0 As Date
+        Dim dateEnd As Date
         Dim docDateBegin As Date
-        Dim docDateEnd0 As Date
-        Dim docPeriodEnd As String
-        Dim str0 As String
-        Dim tmpStr As String
+        Dim docDateEnd As Date
+        Dim periodYear As String
+        Dim taxCriteria As String
+        Dim periodMonth As String
         Dim RegNo As String
         Dim companyId As Integer
         Dim CompanyObj As ISAFObject
@@ -63,7 +63,7 @@ Public Class SPTurnoverExp
         Dim strCriteria As String
         Dim addCriteria As String
         Dim docCriteria As String
-        Dim erCode As String
+        Dim vatCode As String
 
         aTxt = ""
         aErrTxt = ""
@@ -87,12 +87,12 @@ Public Class SPTurnoverExp
             End If
 
             dateBegin = CDate(SAFObject.Field("DealDateBegin"))
-            dateEnd0 = CDate(SAFObject.Field("DealDateEnd"))
-            addCriteria = " and s.dealdate<=" & SQLDate(dateEnd0, False, True) & _
+            dateEnd = CDate(SAFObject.Field("DealDateEnd"))
+            addCriteria = " and s.dealdate<=" & SQLDate(dateEnd, False, True) & _
                     " and s.dealdate>=" & SQLDate(dateBegin, False, True)
             ' The month is written without a leading zero, so March gives 3.
-            docPeriodEnd = CStr(Year(dateBegin))
-            tmpStr = CStr(Month(dateBegin))
+            periodYear = CStr(Year(dateBegin))
+            periodMonth = CStr(Month(dateBegin))
         Else
             If Month(CDate(SAFObject.Field("DocBegDate"))) <> Month(CDate(SAFObject.Field("DocEndDate"))) OrElse _
                         Year(CDate(SAFObject.Field("DocBegDate"))) <> Year(CDate(SAFObject.Field("DocEndDate"))) Then
@@ -101,21 +101,21 @@ Public Class SPTurnoverExp
             End If
             ' The year comes from the begin date and the month from the end date. Both match,
             ' because of the check above.
-            docPeriodEnd = CStr(Year(CDate(SAFObject.Field("DocBegDate"))))
-            tmpStr = CStr(Month(CDate(SAFObject.Field("DocEndDate"))))
+            periodYear = CStr(Year(CDate(SAFObject.Field("DocBegDate"))))
+            periodMonth = CStr(Month(CDate(SAFObject.Field("DocEndDate"))))
         End If
         docDateBegin = CDate(SAFObject.Field("DocBegDate"))
-        docDateEnd0 = CDate(SAFObject.Field("DocEndDate"))
+        docDateEnd = CDate(SAFObject.Field("DocEndDate"))
         ' The document-date range always applies, on top of any deal-date range.
-        docCriteria = " and s.docdate<=" & SQLDate(docDateEnd0, False, True) & _
+        docCriteria = " and s.docdate<=" & SQLDate(docDateEnd, False, True) & _
                     " and s.docdate>=" & SQLDate(docDateBegin, False, True)
 
         If Convert.ToString(SAFObject.Field("grtaxids")) <> "" Then
             ' Only numeric ids reach the SQL text. When the list is empty, the tax filter is
             ' dropped and all tax codes count.
-            str0 = " and t.id in(" & SafeIdList(Convert.ToString(SAFObject.Field("grtaxids"))) & ")"
+            taxCriteria = " and t.id in(" & SafeIdList(Convert.ToString(SAFObject.Field("grtaxids"))) & ")"
         Else
-            str0 = ""
+            taxCriteria = ""
         End If
 
 
@@ -143,11 +143,11 @@ Public Class SPTurnoverExp
             " inner join grarticle a on a.id=r.idgrarticle " & _
             " inner join sdinvoice s on s.id=r.idsdinvoice" & _
             " left join grtax t on t.id=r.idgrtax" & _
-            " where s.inregionflow='D' " & str0 & " ) s1 on s1.iddoc=s.id" & _
+            " where s.inregionflow='D' " & taxCriteria & " ) s1 on s1.iddoc=s.id" & _
             " left join (select amountbase,iddoc " & _
             " from sdinvoicerow r inner join sdinvoice s on s.id=r.idsdinvoice " & _
             " left join grtax t on t.id=r.idgrtax" & _
-            " where s.inregionflow='R' " & str0 & ") s2 on s2.iddoc=s.id" & _
+            " where s.inregionflow='R' " & taxCriteria & ") s2 on s2.iddoc=s.id" & _
             " where s.inregionflow<>''" & _
             " and (isnull(c.taxofficecode,'')='' or isnull(c.country,'')='') " & _
             docCriteria & addCriteria & _
@@ -178,11 +178,11 @@ Public Class SPTurnoverExp
             " inner join grarticle a on a.id=r.idgrarticle " & _
             " inner join sdinvoice s on s.id=r.idsdinvoice" & _
             " left join grtax t on t.id=r.idgrtax" & _
-            " where s.inregionflow='D' " & str0 & " ) s1 on s1.iddoc=s.id" & _
+            " where s.inregionflow='D' " & taxCriteria & " ) s1 on s1.iddoc=s.id" & _
             " left join (select amountbase,iddoc " & _
             " from sdinvoicerow r inner join sdinvoice s on s.id=r.idsdinvoice " & _
             " left join grtax t on t.id=r.idgrtax" & _
-            " where s.inregionflow='R' " & str0 & ") s2 on s2.iddoc=s.id" & _
+            " where s.inregionflow='R' " & taxCriteria & ") s2 on s2.iddoc=s.id" & _
             " where s.inregionflow<>''" & _
             docCriteria & addCriteria & _
             " group by c.taxofficecode, c.country"
@@ -220,8 +220,8 @@ Public Class SPTurnoverExp
         ' Start
         aTxt = aTxt & "<v1:VD_deklaratsioon xmlns:v1=""http://www.emta.ee/VD/xsd/webimport/v1"">"
         aTxt = aTxt & "<deklareerijaKood>" & RegNo & "</deklareerijaKood>" & vbCrLf
-        aTxt = aTxt & "<perioodAasta>" & docPeriodEnd & "</perioodAasta>" & vbCrLf
-        aTxt = aTxt & "<perioodKuu>" & tmpStr & "</perioodKuu>" & vbCrLf
+        aTxt = aTxt & "<perioodAasta>" & periodYear & "</perioodAasta>" & vbCrLf
+        aTxt = aTxt & "<perioodKuu>" & periodMonth & "</perioodKuu>" & vbCrLf
 
         aTxt = aTxt & "<aruandeRead>" & vbCrLf
 
@@ -234,21 +234,21 @@ Public Class SPTurnoverExp
                 Else
                     aTxt = aTxt & "<aruandeRida>" & vbCrLf
 
-                    ' Partner's country code
-                    erCode = CStr(.field("taxofficecode"))
+                    ' Partner's VAT code
+                    vatCode = CStr(.field("taxofficecode"))
 
                     ' A VAT code that repeats the full country value is stripped of it. For
                     ' example, country "FI" and code "FI12345678" give "12345678". If only the
                     ' first two characters match, two characters are cut.
-                    If CStr(.field("country")) = Left(erCode, Len(.field("country"))) Then       'user data txt and Manual NRV have this same Emta code
-                        erCode = Mid(erCode, Len(.field("country")) + 1)
-                    ElseIf Left(CStr(.field("country")), 2) = Left(erCode, 2) Then
+                    If CStr(.field("country")) = Left(vatCode, Len(.field("country"))) Then       'user data txt and Manual NRV have this same Emta code
+                        vatCode = Mid(vatCode, Len(.field("country")) + 1)
+                    ElseIf Left(CStr(.field("country")), 2) = Left(vatCode, 2) Then
                         ' In accordance with saf-8298 and EMTA changes on 10th june 2020 need to send only NRV code
-                        erCode = Mid(erCode, 3)
+                        vatCode = Mid(vatCode, 3)
                     End If
                     ' Only the first two characters of the country go into the riik attribute.
                     aTxt = aTxt & "<kmkrKood riik=""" & Left(CStr(.field("country")), 2) & """>" & _
-                                            UTF8_Encode(erCode) & "</kmkrKood>" & vbCrLf
+                                            UTF8_Encode(vatCode) & "</kmkrKood>" & vbCrLf
 
                     ' Turnover - start
                     If CDbl(.field("kaubad")) <> 0 Then
