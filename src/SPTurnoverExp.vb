@@ -40,7 +40,6 @@ Public Class SPTurnoverExp
     ' This function will be called by System Package to make an export of certain data
     Private Function ExportData(ByVal SAFObject As ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
         Dim myFile As TextWriter
-        Dim countRows As Integer
         Dim dateBegin As Date
         Dim dateEnd As Date
         Dim docDateBegin As Date
@@ -71,7 +70,6 @@ Public Class SPTurnoverExp
         excTxt = SStr(safStrings.msg_ExError)
         myFile = Nothing
         On Error GoTo ERROR_EXCEPTION
-        countRows = 1
         me_FileName = FileName
         ' A deal date at or before 12/30/1899 counts as unset. Only when both deal dates are set
         ' does the deal-date range filter the invoices and set the declared period. Otherwise the
@@ -318,7 +316,7 @@ WORK_EXCEPTION:
 
                 formImp = New SAFCompNET.frmImpMessagesBase
                 formImp.Text = SStr(safStrings.msg_ExpErrors)
-                CType(formImp, SAFCompNET.frmImpMessagesBase).Messages = aErrTxt
+                formImp.Messages = aErrTxt
                 formImp.ShowDialog()
                 formImp.Dispose()
                 formImp = Nothing
