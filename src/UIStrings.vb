@@ -245,7 +245,7 @@ Module UIStrings
 
         ' Excludes the str_First and str_Last sentinels; any ID out of this range returns an empty
         ' string.
-        If (sID > 0) And (sID < safStrings.str_Last) Then
+        If (sID > safStrings.str_First) And (sID < safStrings.str_Last) Then
 
             ' A language index outside idEng..idRus is not read here and ends up with the English
             ' text below.
